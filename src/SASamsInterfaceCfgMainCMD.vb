@@ -195,7 +195,15 @@ Module SASamsInterfaceCfgMainCMD
             luritsKey = luritsKey & "s3GUGC3EoVDIVQ/zsLvfvD3CudRJwXdJcpuvs/1osaZ6n0KJ8ioqqucrZmClJVL9/SfEEFCNoHsr2PVaVksMjXBVLO8D5ds7Cwj0=</Modulus>"
             luritsKey = luritsKey & "<Exponent>AQAB</Exponent></RSAKeyValue>"
 
-            sasamsKey = "<SASAMS_RSA_PRIVATE_KEY_XML>"
+            sasamsKey = "<RSAKeyValue><Modulus>r34XqNt5II3qpUUUpDw3kHAcu+JIFswC6KpdVKfKkkL9BJ8q8Lpy7Hj/nPhHGXfhw/WkY/iQbBu8iLJ2fIwD5vap1B"
+            sasamsKey = sasamsKey & "QjBM7fqMjxx8UBRZIo/ibSEsMNIAgdRGdpLCiAZmSLtWmipCvaTz25UXAvrXRoMkAFrZ/v56RK73g/Cns=</Modulus>"
+            sasamsKey = sasamsKey & "<Exponent>AQAB</Exponent>"
+            sasamsKey = sasamsKey & "<P>2gkj2alr3aE+xHVO8OMTi1GkoRHDK0HK3SzdKITQNzJVCILl7y9bg8SzvXwWYZbAJyEXZ0xb0M1H6y0neWiLuw==</P>"
+            sasamsKey = sasamsKey & "<Q>zgybbvI6LxG9ezXMhgwUr92RyPfpwXDNISWjOj7mgiRSDYQSws9uFgBNnlIg0HeabZI2lzD2J9/3BAnReDmwQQ==</Q>"
+            sasamsKey = sasamsKey & "<DP>UUGmwq+JK4e0RLMTQGLgHcPHft+HxM84M0VNBpS4pFl1pz5hQsp7aJgeBDgCf0wXQH3souqqLR7T9qlVVMHJkQ==</DP>"
+            sasamsKey = sasamsKey & "<DQ>l6BZZTxlKqwQVrHRTrdnJb+T/2LIJqx+lyzeQAd3kz9tDjspnygL567Tb3UaZq4M+yLEf1/tVIyQdu1Osv0owQ==</DQ>"
+            sasamsKey = sasamsKey & "<InverseQ>YSmOXoe+bLVF0Vrfyu202XNzp0kgncLxyJ6Hk1tl8il59Bnrc0D69t+6zb9edYp+WPA4oBC3+aOA1M7ioff4cQ==</InverseQ>"
+            sasamsKey = sasamsKey & "<D>AK1u7/Lw88Q4fKzYmI229TLJmZwVBSmCdV17AMGpEYl6qpLmuoktumX5LqTyuVFyKKyBFvW1sQUmZCy0MmTj+vWjsrTab+419/CLukyO21gjnLbI20PJk67d/oW6Ecr9EUT/VC8tTcG0nVla6/4DaOt+KkdqfFgX9MjGK/R3FIE=</D></RSAKeyValue>"
 
             xmlp.updateKeys(luritsKey, sasamsKey)
 
