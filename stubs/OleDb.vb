@@ -11,11 +11,11 @@ Namespace Global.System.Data.OleDb
 
     Friend Class OleDbConnection
         Friend ReadOnly Sqlite As SqliteConnection
-        Private ReadOnly password As String
+        Private ReadOnly password As Object
 
         Sub New(ByVal connectionString As String)
             Dim settings As New DbConnectionStringBuilder With {.ConnectionString = connectionString}
-            password = settings("Jet OLEDB:Database Password")
+            settings.TryGetValue("Jet OLEDB:Database Password", password)
             Sqlite = New SqliteConnection("Data Source=" & settings("Data Source").ToString() & ";FailIfMissing=True")
         End Sub
 
@@ -28,7 +28,7 @@ Namespace Global.System.Data.OleDb
         Sub Open()
             Sqlite.Open()
             Try
-                If Not password.Equals(New SqliteCommand("SELECT Password FROM DatabasePassword", Sqlite).ExecuteScalar()) Then
+                If Not Equals(password, New SqliteCommand("SELECT Password FROM DatabasePassword", Sqlite).ExecuteScalar()) Then
                     Throw New InvalidOperationException("Not a valid password.")
                 End If
             Catch

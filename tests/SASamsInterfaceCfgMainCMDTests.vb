@@ -8,6 +8,10 @@ Public Class SASamsInterfaceCfgMainCMDTests
 
     Private Function run(ParamArray args As String()) As String
         File.Delete(sysConfig & "\SASAMSInterfaceSystem.log")
+        ' each run starts as a new process does, with the module's fields unset
+        For Each field As Reflection.FieldInfo In GetType(SASAMSInterfaceCfgCMDPrj.SASamsInterfaceCfgMainCMD).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+            field.SetValue(Nothing, Nothing)
+        Next
         SASAMSInterfaceCfgCMDPrj.SASamsInterfaceCfgMainCMD.Main(args)
         If Not File.Exists(sysConfig & "\SASAMSInterfaceSystem.log") Then Return Nothing
         Return File.ReadAllText(sysConfig & "\SASAMSInterfaceSystem.log")
