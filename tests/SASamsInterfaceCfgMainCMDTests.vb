@@ -4,21 +4,23 @@ Public Class SASamsInterfaceCfgMainCMDTests
 
     Shared ReadOnly appData As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\DepartmentOfBasicEducation\SASAMSInterface\SASAMSInterfaceSchool"
     Shared ReadOnly sysConfig As String = appData & "\ControlSchoolInterface"
+    Shared ReadOnly logPath As String = sysConfig & "\SASAMSInterfaceSystem.log"
+    Shared ReadOnly interfaceKeyName As String = "Software\VB and VBA Program Settings\MivatiaEmis\LURITSInterface"
     Shared ReadOnly databasePath As String = Path.Combine(Path.GetTempPath(), "SASAMSSchool.mdb")
 
     Private Function run(ParamArray args As String()) As String
-        File.Delete(sysConfig & "\SASAMSInterfaceSystem.log")
+        File.Delete(logPath)
         ' each run starts as a new process does, with the module's fields unset
         For Each field As Reflection.FieldInfo In GetType(SASAMSInterfaceCfgCMDPrj.SASamsInterfaceCfgMainCMD).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
             field.SetValue(Nothing, Nothing)
         Next
         SASAMSInterfaceCfgCMDPrj.SASamsInterfaceCfgMainCMD.Main(args)
-        If Not File.Exists(sysConfig & "\SASAMSInterfaceSystem.log") Then Return Nothing
-        Return File.ReadAllText(sysConfig & "\SASAMSInterfaceSystem.log")
+        If Not File.Exists(logPath) Then Return Nothing
+        Return File.ReadAllText(logPath)
     End Function
 
     Private Function interfaceSetting(ByVal name As String) As String
-        Return Registry.CurrentUser.CreateSubKey("Software\VB and VBA Program Settings\MivatiaEmis\LURITSInterface").GetValue(name)
+        Return Registry.CurrentUser.CreateSubKey(interfaceKeyName).GetValue(name)
     End Function
 
     Private Function decrypted(ByVal fileName As String) As XmlDocument
@@ -34,7 +36,7 @@ Public Class SASamsInterfaceCfgMainCMDTests
     <Fact>
     Sub SlashSRecordsOnlyWhereTheInterfaceConfigurationLives()
         SchoolAdministration.CreateSchoolDatabase(databasePath, "700123456", "Johannesburg North East", "<database-password-2>")
-        Registry.CurrentUser.CreateSubKey("Software\VB and VBA Program Settings\MivatiaEmis\LURITSInterface").DeleteValue("InterfaceConfig", False)
+        Registry.CurrentUser.CreateSubKey(interfaceKeyName).DeleteValue("InterfaceConfig", False)
 
         Assert.Null(run(" /s "))
         Assert.Equal(sysConfig & "\SASAMSInterfaceConfiguration.xml", interfaceSetting("InterfaceConfig"))
