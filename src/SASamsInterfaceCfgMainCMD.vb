@@ -40,11 +40,14 @@ Module SASamsInterfaceCfgMainCMD
         dateNow = Format(DateTime.Now, "yyyy/MM/dd HH:mm")
         writestreamSystem.WriteLine(dateNow & "  INFO  Configuration processing started")
 
-        registerSASAMSDatabase()
+        Try
+            registerSASAMSDatabase()
 
-        dateNow = Format(DateTime.Now, "yyyy/MM/dd HH:mm")
-        writestreamSystem.WriteLine(dateNow & "  INFO  Configuration processing ended for EMIS '" & emisNumber & "', district '" & districtName & "', environment 's'")
-        writestreamSystem.Close()
+            dateNow = Format(DateTime.Now, "yyyy/MM/dd HH:mm")
+            writestreamSystem.WriteLine(dateNow & "  INFO  Configuration processing ended for EMIS '" & emisNumber & "', district '" & districtName & "', environment 's'")
+        Finally
+            writestreamSystem.Close()
+        End Try
     End Sub
 
     Private Sub registerSASAMSDatabase()
@@ -76,6 +79,12 @@ Module SASamsInterfaceCfgMainCMD
             sasamsPassword = "<database-password-1>"
         ElseIf (CanEstablishConnection(databasePath, "Admin", "<database-password-2>")) Then
             sasamsPassword = "<database-password-2>"
+        Else
+            dateNow = Format(DateTime.Now, "yyyy/MM/dd HH:mm")
+            writestreamSystem.WriteLine(dateNow & "  ERROR Cannot open the SASAMS database with a known password")
+            dateNow = Format(DateTime.Now, "yyyy/MM/dd HH:mm")
+            writestreamSystem.WriteLine(dateNow & "  INFO  Registration of database '" & databaseName & "' ended with errors")
+            Exit Sub
         End If
 
         If interfaceProcessor.retrieveEmisNumber(databasePath, "Admin", sasamsPassword) Then
@@ -272,10 +281,14 @@ Module SASamsInterfaceCfgMainCMD
     End Function
 
     Private Function getAppSetting(ByVal group As String, ByVal key As String, ByVal def As String) As String
-        Return getAppRootKey.OpenSubKey(group).GetValue(key, "")
+        Dim k As RegistryKey = getAppRootKey()
+        If k IsNot Nothing Then k = k.OpenSubKey(group)
+        If k Is Nothing Then Return def
+        Return k.GetValue(key, def)
     End Function
 
     Private Sub setAppSetting(ByVal group As String, ByVal key As String, ByVal value As String)
+        If getAppRootKey() Is Nothing Then MivatiaEmisKey = Registry.CurrentUser.CreateSubKey("Software\VB and VBA Program Settings\MivatiaEmis")
         Dim k As RegistryKey = getAppRootKey.OpenSubKey(group, True)
         If k Is Nothing Then
             k = getAppRootKey.CreateSubKey(group)

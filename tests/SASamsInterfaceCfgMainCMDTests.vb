@@ -35,8 +35,8 @@ Public Class SASamsInterfaceCfgMainCMDTests
 
     <Fact>
     Sub SlashSRecordsOnlyWhereTheInterfaceConfigurationLives()
-        SchoolAdministration.CreateSchoolDatabase(databasePath, "700123456", "Johannesburg North East", "<database-password-2>")
-        Registry.CurrentUser.CreateSubKey(interfaceKeyName).DeleteValue("InterfaceConfig", False)
+        ' before the school administration program has made its registry key
+        Registry.CurrentUser.DeleteSubKeyTree("Software\VB and VBA Program Settings\MivatiaEmis", False)
 
         Assert.Null(run(" /s "))
         Assert.Equal(sysConfig & "\SASAMSInterfaceConfiguration.xml", interfaceSetting("InterfaceConfig"))
@@ -55,6 +55,9 @@ Public Class SASamsInterfaceCfgMainCMDTests
         Assert.Equal(interfaceSetting("ConfigPath"), document.SelectSingleNode("/SASAMSInterfaceConfiguration/ConfigurationPath").InnerText)
         Assert.True(File.Exists(sysConfig & "\SASAMSInterfaceControlSchool.mdb"))
         Assert.True(Directory.Exists(appData & "\backup"))
+
+        Registry.CurrentUser.DeleteSubKeyTree("Software\VB and VBA Program Settings\MivatiaEmis\Startup")
+        Assert.Contains("ERROR Cannot find the SASAMS database", run())
     End Sub
 
     <Fact>
@@ -76,7 +79,7 @@ Public Class SASamsInterfaceCfgMainCMDTests
     <Fact>
     Sub DefaultRunNamesWhatIsWrongWithTheSchoolDatabase()
         SchoolAdministration.CreateSchoolDatabase(databasePath, "700123456", "Johannesburg North East", "another password")
-        Assert.Contains("ERROR Database '" & databasePath & "' contains unretrievable EMIS data", run())
+        Assert.Contains("ERROR Cannot open the SASAMS database with a known password", run())
 
         SchoolAdministration.CreateSchoolDatabase(databasePath, "700123456", "", "<database-password-1>")
         Assert.Contains("ERROR Database '" & databasePath & "' contains no EMIS/District data", run())
