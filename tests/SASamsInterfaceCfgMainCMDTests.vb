@@ -5,7 +5,8 @@ Public Class SASamsInterfaceCfgMainCMDTests
     Shared ReadOnly appData As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\DepartmentOfBasicEducation\SASAMSInterface\SASAMSInterfaceSchool"
     Shared ReadOnly sysConfig As String = appData & "\ControlSchoolInterface"
     Shared ReadOnly logPath As String = sysConfig & "\SASAMSInterfaceSystem.log"
-    Shared ReadOnly interfaceKeyName As String = "Software\VB and VBA Program Settings\MivatiaEmis\LURITSInterface"
+    Shared ReadOnly mivatiaEmisKeyName As String = "Software\VB and VBA Program Settings\MivatiaEmis"
+    Shared ReadOnly interfaceKeyName As String = mivatiaEmisKeyName & "\LURITSInterface"
     Shared ReadOnly databasePath As String = Path.Combine(Path.GetTempPath(), "SASAMSSchool.mdb")
 
     Private Function run(ParamArray args As String()) As String
@@ -36,7 +37,7 @@ Public Class SASamsInterfaceCfgMainCMDTests
     <Fact>
     Sub SlashSRecordsOnlyWhereTheInterfaceConfigurationLives()
         ' before the school administration program has made its registry key
-        Registry.CurrentUser.DeleteSubKeyTree("Software\VB and VBA Program Settings\MivatiaEmis", False)
+        Registry.CurrentUser.DeleteSubKeyTree(mivatiaEmisKeyName, False)
 
         Assert.Null(run(" /s "))
         Assert.Equal(sysConfig & "\SASAMSInterfaceConfiguration.xml", interfaceSetting("InterfaceConfig"))
@@ -56,7 +57,7 @@ Public Class SASamsInterfaceCfgMainCMDTests
         Assert.True(File.Exists(sysConfig & "\SASAMSInterfaceControlSchool.mdb"))
         Assert.True(Directory.Exists(appData & "\backup"))
 
-        Registry.CurrentUser.DeleteSubKeyTree("Software\VB and VBA Program Settings\MivatiaEmis\Startup")
+        Registry.CurrentUser.DeleteSubKeyTree(mivatiaEmisKeyName & "\Startup")
         Assert.Contains("ERROR Cannot find the SASAMS database", run())
     End Sub
 
