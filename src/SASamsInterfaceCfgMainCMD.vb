@@ -5,7 +5,7 @@ Imports System
 
 Module SASamsInterfaceCfgMainCMD
 
-    Dim rootNode, topLayoutNode0 As Object
+    Dim rootNode, childNode As Object
     Dim dateNow, luritsKey, sasamsKey, errorMessage As String
     Dim systemRoot, configurationBase, configurationFilePath, configurationFileNameSystem As String
     Dim databaseName, databasePath, interfaceFilesDirectory, interfaceFilesPath, directoryIndex As String
@@ -220,7 +220,7 @@ Module SASamsInterfaceCfgMainCMD
             writestreamSystem.WriteLine(dateNow & "  INFO  LURITS/SASAMS keys created successfully")
 
             rootNode = xmlp.addChildOfRoot("SASAMSInterfaceConfiguration", Nothing, Nothing, Nothing)
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "ConfigurationPath", Nothing, Nothing, configurationFilePath)
+            childNode = xmlp.addChildOfChild(rootNode, "ConfigurationPath", Nothing, Nothing, configurationFilePath)
             xmlp.encryptXML("ConfigurationPath", "sasams")
             xmlp.saveDocument(configurationFileNameSystem)
 
@@ -242,17 +242,17 @@ Module SASamsInterfaceCfgMainCMD
             xmlp = New SASAMSInterfaceCLBPrj.SASamsInterfaceXMLProcessor()
             xmlp.createDocument()
             rootNode = xmlp.addChildOfRoot("SASAMSInterfaceConfiguration", Nothing, Nothing, Nothing)
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "ProcessingEnvironment", Nothing, Nothing, "s")
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "DatabasePath", Nothing, Nothing, databasePath)
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "DatabaseUsername", Nothing, Nothing, "Admin")
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "DatabasePassword", Nothing, Nothing, sasamsPassword)
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "InterfaceFilesPath", Nothing, Nothing, interfaceFilesPath)
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "TransmissionMedium", Nothing, Nothing, "http")
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "TransmissionHostURL", Nothing, Nothing, "http://www.lurits.sim.doe.gov.za")
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "TransmissionPort", Nothing, Nothing, "")
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "TransmissionFTPDirectory", Nothing, Nothing, "")
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "TransmissionUsername", Nothing, Nothing, "lurits")
-            topLayoutNode0 = xmlp.addChildOfChild(rootNode, "TransmissionPassword", Nothing, Nothing, "<transmission-password>")
+            childNode = xmlp.addChildOfChild(rootNode, "ProcessingEnvironment", Nothing, Nothing, "s")
+            childNode = xmlp.addChildOfChild(rootNode, "DatabasePath", Nothing, Nothing, databasePath)
+            childNode = xmlp.addChildOfChild(rootNode, "DatabaseUsername", Nothing, Nothing, "Admin")
+            childNode = xmlp.addChildOfChild(rootNode, "DatabasePassword", Nothing, Nothing, sasamsPassword)
+            childNode = xmlp.addChildOfChild(rootNode, "InterfaceFilesPath", Nothing, Nothing, interfaceFilesPath)
+            childNode = xmlp.addChildOfChild(rootNode, "TransmissionMedium", Nothing, Nothing, "http")
+            childNode = xmlp.addChildOfChild(rootNode, "TransmissionHostURL", Nothing, Nothing, "http://www.lurits.sim.doe.gov.za")
+            childNode = xmlp.addChildOfChild(rootNode, "TransmissionPort", Nothing, Nothing, "")
+            childNode = xmlp.addChildOfChild(rootNode, "TransmissionFTPDirectory", Nothing, Nothing, "")
+            childNode = xmlp.addChildOfChild(rootNode, "TransmissionUsername", Nothing, Nothing, "lurits")
+            childNode = xmlp.addChildOfChild(rootNode, "TransmissionPassword", Nothing, Nothing, "<transmission-password>")
             If My.Computer.FileSystem.DirectoryExists(configurationFilePath) Then My.Computer.FileSystem.DeleteDirectory(configurationFilePath, FileIO.DeleteDirectoryOption.DeleteAllContents)
             My.Computer.FileSystem.CreateDirectory(configurationFilePath)
             xmlp.encryptXML("DatabasePassword", "sasams")
