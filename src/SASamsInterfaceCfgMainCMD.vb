@@ -275,9 +275,7 @@ Module SASamsInterfaceCfgMainCMD
     End Function
 
     Private Function getExecutionPath() As String
-        Dim [assembly] As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-        Dim templocation = [assembly].Location
-        Return Path.GetDirectoryName(templocation)
+        Return Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
     End Function
 
     Private Function getAppSetting(ByVal group As String, ByVal key As String, ByVal def As String) As String
